@@ -553,11 +553,11 @@ CatchErr:
                 ' Arg_SVFile, when set, gives the server name.
                 If InStr(Arg_PCFile, "*") <> 0 Then
                     'ワイルドカード指定の場合
-                    TgtFileNm = xFILE.GetFile(FilePath)
+                    TgtFileNm = System.IO.Path.GetFileName(FilePath)
                 Else
                     '個別指定の場合
                     If Arg_SVFile = "" Then
-                        TgtFileNm = xFILE.GetFile(FilePath)
+                        TgtFileNm = System.IO.Path.GetFileName(FilePath)
                     Else
                         TgtFileNm = Arg_SVFile
                     End If

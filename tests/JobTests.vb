@@ -1,0 +1,38 @@
+''' <summary>One test a job, each through the built program and the local SFTP center.</summary>
+Public Class JobTests
+    Private flag As String
+
+    <Fact>
+    Public Sub Start_TooFewArguments_EndsInNo35()
+        Assert.NotEqual(0, Run("受信 " & PcDir, flag))
+        Assert.StartsWith("NG,エラーNo.35:", flag)
+    End Sub
+
+    <Fact>
+    Public Sub Receive_BringsEveryMatchingFileUnderItsOwnName()
+        Lay(CenterDir, "A.DAT", "AAAA", CenterDir, "B.DAT", "BBBBBBBB")
+        Assert.Equal(0, Run("受信 " & PcDir & " """" in ""*.DAT"" 0 0", flag))
+        Assert.Equal("OK," & vbCrLf, flag)
+        Assert.Equal("A.DAT,B.DAT", Names(PcDir))
+        Assert.Equal("AAAA", File.ReadAllText(Path.Combine(PcDir, "A.DAT")))
+        Assert.Equal("BBBBBBBB", File.ReadAllText(Path.Combine(PcDir, "B.DAT")))
+    End Sub
+
+    <Fact>
+    Public Sub Send_PutsEachRecordWithCrLf_AndRemovesThePcFile()
+        Lay(PcDir, "S1.TXT", "12345678ABCDEFGH")
+        Assert.Equal(0, Run("送信 " & PcDir & " S1.TXT in OUT1.DAT 1 10", flag))
+        Assert.Equal("OK," & vbCrLf, flag)
+        Assert.Equal("OUT1.DAT", Names(CenterDir))
+        Assert.Equal("12345678" & vbCrLf & "ABCDEFGH" & vbCrLf, File.ReadAllText(Path.Combine(CenterDir, "OUT1.DAT")))
+        Assert.Equal("", Names(PcDir))
+    End Sub
+
+    <Fact>
+    Public Sub Delete_RemovesTheServerFile()
+        Lay(CenterDir, "OUT1.DAT", "x", CenterDir, "OUT2.DAT", "y")
+        Assert.Equal(0, Run("削除 """" """" in OUT1.DAT", flag))
+        Assert.Equal("OK," & vbCrLf, flag)
+        Assert.Equal("OUT2.DAT", Names(CenterDir))
+    End Sub
+End Class
