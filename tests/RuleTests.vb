@@ -38,14 +38,16 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub Send_SkipsSvFiles_AndRefusesASizeThatIsNoWholeRecords()
-        Lay(PcDir, "A-SV.TXT", "1234", PcDir, "S1.TXT", "1234567")
-        Assert.Equal(0, Run("送信 " & PcDir & " A-SV.TXT in A.DAT", flag))
+    Public Sub Send_WildcardKeepsNamesButSkipsSvFiles_AndRefusesASizeThatIsNoWholeRecords()
+        Lay(PcDir, "A-SV.TXT", "1234", PcDir, "S2.TXT", "abc")
+        Assert.Equal(0, Run("送信 " & PcDir & " ""*.TXT"" in """"", flag))
         Assert.Equal("OK," & vbCrLf, flag)
+        Assert.Equal("S2.TXT", Names(CenterDir))
 
+        File.WriteAllText(Path.Combine(PcDir, "S1.TXT"), "1234567")
         Assert.NotEqual(0, Run("送信 " & PcDir & " S1.TXT in OUT1.DAT 1 10", flag))
         Assert.StartsWith("NG,", flag)
-        Assert.Equal("", Names(CenterDir))
+        Assert.Equal("S2.TXT", Names(CenterDir))
         Assert.Equal("A-SV.TXT,S1.TXT", Names(PcDir))
     End Sub
 
