@@ -30,7 +30,7 @@ int GetPrivateProfileStringA(const char *section, const char *key, const char *d
                              char *out, int size, const char *file)
 {
     char path[4096], line[1024], *p, *eq;
-    const char *val = def ? def : "";
+    const char *val = def;
     int in = 0, n;
     FILE *fp;
 
