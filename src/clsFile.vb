@@ -293,10 +293,10 @@ WaitShell_Exit:
 
         '拡張子取得
         liDel = InStrRev(lsWork, ".")
-        ' Only the file part is searched, so dots in folder names are ignored. With no dot, the
-        ' whole file name is returned, not "".
+        ' Only the file part is searched, so dots in folder names are ignored. With no dot, ""
+        ' is returned.
         If liDel = 0 Then
-            GetExt = lsWork
+            GetExt = ""
         Else
             ' Example: C:\a\b.tar.gz gives gz.
             GetExt = Mid(lsWork, liDel + 1)

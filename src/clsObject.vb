@@ -86,6 +86,7 @@ PROC_ERR:
 
 ' All errors end here, so a missing or unreadable flag file returns False.
 PROC_ERR:
+        If nFileNo <> 0 Then FileClose(nFileNo)
     End Function
 
 
@@ -223,12 +224,17 @@ PROC_ERR:
         Dim objShell As Object
         Dim objEx As Object
         Dim iRet As Boolean
+        Dim sOut As String
 
         'オートメーションオブジェクトを取得
         objShell = CreateObject("WScript.Shell")
 
         'コマンドを実行
         objEx = objShell.Exec("%ComSpec% /c " & sCommand)
+
+        ' Standard output is read to its end first, so a command that writes more than its pipe
+        ' holds does not block while the loop below waits.
+        sOut = objEx.StdOut.ReadAll
 
         'コマンドの応答を待つ
         Do While Not objEx.status
@@ -246,9 +252,9 @@ PROC_ERR:
             sResult = objEx.StdErr.ReadAll
         Else
             '標準出力に文字列が出力されていた場合は戻り値にセット
-            iRet = Not objEx.StdOut.AtEndOfStream
+            iRet = sOut <> ""
             If iRet Then
-                sResult = objEx.StdOut.ReadAll
+                sResult = sOut
             End If
             ' With no output sResult is left unchanged; this function has no error handler, so
             ' errors reach the caller.

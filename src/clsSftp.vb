@@ -47,6 +47,7 @@ Private Function NetCommand(ByRef asCmdFile As String, Optional ByRef obUseList 
     Dim LS_Msg As String
     Dim LS_Cmd As String
     Dim LS_FileSize As String
+    Dim LS_PwFile As String
 
     On Error GoTo ERR_RTN
 
@@ -56,7 +57,9 @@ Private Function NetCommand(ByRef asCmdFile As String, Optional ByRef obUseList 
     '２）オープンコマンド作成
 
     'sftp起動
-    LS_Cmd = "cmd /c " & Gs_SysPath & "\PSFTP.exe"
+    ' Paths are quoted, as they may hold spaces. "call" comes first so that cmd /c does not
+    ' strip the quotes around the program's path.
+    LS_Cmd = "cmd /c call """ & Gs_SysPath & "\PSFTP.exe"""
     If Gs_INI_PortNo <> "" Then
         LS_Cmd = LS_Cmd & " -P " & Gs_INI_PortNo
     End If
@@ -64,25 +67,30 @@ Private Function NetCommand(ByRef asCmdFile As String, Optional ByRef obUseList 
         LS_Cmd = LS_Cmd & " -load """ & Gs_INI_Session & """"
     End If
     LS_Cmd = LS_Cmd & " -l """ & Gs_UserID & """"
-    LS_Cmd = LS_Cmd & " -pw """ & Gs_Password & """"
+    ' The password goes to PSFTP in a file, not on the command line, where the process list
+    ' shows it and cmd reads its quote and percent signs.
+    LS_PwFile = Ps_WorkDir & "PSFTPPW.txt"
+    System.IO.File.WriteAllText(LS_PwFile, Gs_Password)
+    LS_Cmd = LS_Cmd & " -pwfile """ & LS_PwFile & """"
     ' -2 forces SSH protocol 2.
     LS_Cmd = LS_Cmd & " -2"                 '必須
     ' -4 forces IPv4.
     LS_Cmd = LS_Cmd & " -4"                 '必須
-    LS_Cmd = LS_Cmd & " -b " & asCmdFile
+    LS_Cmd = LS_Cmd & " -b """ & asCmdFile & """"
     LS_Cmd = LS_Cmd & " """ & Gs_ConnUrl & """"
     ' With cmd /c, cmd handles the < and > redirections. Standard input comes from No.txt, so any
     ' prompt is answered from that file rather than waiting on the hidden console.
-    LS_Cmd = LS_Cmd & " < " & Gs_SysPath & "\No.txt"
+    LS_Cmd = LS_Cmd & " < """ & Gs_SysPath & "\No.txt"""
 
     If obUseList Then
         '標準出力をファイルに出力
         LS_FileSize = Ps_WorkDir & "FileSize.txt"
         ' Only listing calls capture standard output. The dir output lands in FileSize.txt, which
         ' CreateFileList and RenCommand then parse.
-        LS_Cmd = LS_Cmd & " > " & LS_FileSize
+        LS_Cmd = LS_Cmd & " > """ & LS_FileSize & """"
     End If
     LI_Shell = xFILE.WaitShell(LS_Cmd, VB.AppWinStyle.Hide)
+    System.IO.File.Delete(LS_PwFile)
 
     ' Return code 0 is success. As the comments below say, 1 is a timeout and anything else is a
     ' launch error.
@@ -173,7 +181,7 @@ Public Function PutCommand(ByRef asFolder As String, ByRef avSendFIles As Object
     ' plain command script for PSFTP.
     FileOpen(LH_Cmd, LS_NetFile, OpenMode.Binary, OpenAccess.Write)
     'デフォルトは失敗としておく
-    LS_DirBuff = "!echo NG > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo NG > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'サーバの対象ディレクトリへ移動
     LS_DirBuff = "cd " & asFolder & vbCrLf
@@ -192,12 +200,12 @@ Public Function PutCommand(ByRef asFolder As String, ByRef avSendFIles As Object
             Frn = files(1)
         End If
         '送信コマンドを生成
-        cmd = "put " & LS_SendFile & " " & Frn & vbCrLf
+        cmd = "put """ & LS_SendFile & """ " & Frn & vbCrLf
         FilePut(LH_Cmd, cmd)
 
     Next
     'アップロード成功確認ファイルを生成
-    LS_DirBuff = "!echo OK > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo OK > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
 
     'sftp終了
@@ -333,7 +341,7 @@ Public Function GetCommand(ByRef asFolder As String, ByRef avRecvFiles As Object
     LH_Cmd = FreeFile()
     FileOpen(LH_Cmd, LS_NetFile, OpenMode.Binary, OpenAccess.Write)
     'デフォルトは失敗としておく
-    LS_DirBuff = "!echo NG > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo NG > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'サーバの対象ディレクトリへ移動
     LS_DirBuff = "cd " & asFolder & vbCrLf
@@ -347,11 +355,11 @@ Public Function GetCommand(ByRef asFolder As String, ByRef avRecvFiles As Object
         LS_DirBuff = xFILE.GetFileName(avRecvFiles(i)(enmFile.FileName)) & ".tmp"   'kn287
         ' Each file downloads to Arg_PCDir plus its name plus ".tmp". Arg_PCDir is concatenated
         ' directly, so it must end with a path separator.
-        LS_DirBuff = "get " & LS_SendFile & " " & Arg_PCDir & LS_DirBuff & vbCrLf   'kn287
+        LS_DirBuff = "get " & LS_SendFile & " """ & Arg_PCDir & LS_DirBuff & """" & vbCrLf   'kn287
         FilePut(LH_Cmd, LS_DirBuff)
     Next
     'ダウンロード成功確認ファイルを生成
-    LS_DirBuff = "!echo OK > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo OK > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
 
     'sftp終了
@@ -486,7 +494,7 @@ Public Function DirCommand(ByRef asFolder As String, ByRef asFindFIles As String
     LH_Cmd = FreeFile()
     FileOpen(LH_Cmd, LS_NetFile, OpenMode.Binary, OpenAccess.Write)
     'デフォルトは失敗としておく
-    LS_DirBuff = "!echo NG > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo NG > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'サーバの対象ディレクトリへ移動
     LS_DirBuff = "cd " & asFolder & vbCrLf
@@ -496,7 +504,7 @@ Public Function DirCommand(ByRef asFolder As String, ByRef asFindFIles As String
     LS_DirBuff = "dir " & asFindFIles & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'ダウンロード成功確認ファイルを生成
-    LS_DirBuff = "!echo OK > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo OK > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
 
     'sftp終了
@@ -654,7 +662,7 @@ Public Function RenCommand(ByRef asFolder As String, ByRef asRenameFiles As Stri
     LH_Cmd = FreeFile()
     FileOpen(LH_Cmd, LS_NetFile, OpenMode.Binary, OpenAccess.Write)
     'デフォルトは失敗としておく
-    LS_DirBuff = "!echo NG > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo NG > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'サーバの対象ディレクトリへ移動
     LS_DirBuff = "cd " & asFolder & vbCrLf
@@ -684,7 +692,7 @@ Public Function RenCommand(ByRef asFolder As String, ByRef asRenameFiles As Stri
     LS_DirBuff = "dir " & LS_NameStart & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'ダウンロード成功確認ファイルを生成
-    LS_DirBuff = "!echo OK > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo OK > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
 
     'sftp終了
@@ -968,7 +976,7 @@ Public Function RenCommand_DirRetry(ByRef asFolder As String, ByRef asDirFile As
     LH_Cmd = FreeFile()
     FileOpen(LH_Cmd, LS_NetFile, OpenMode.Binary, OpenAccess.Write)
     'デフォルトは失敗としておく
-    LS_DirBuff = "!echo NG > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo NG > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'サーバの対象ディレクトリへ移動
     LS_DirBuff = "cd " & asFolder & vbCrLf
@@ -978,7 +986,7 @@ Public Function RenCommand_DirRetry(ByRef asFolder As String, ByRef asDirFile As
     LS_DirBuff = "dir " & asDirFile & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'ダウンロード成功確認ファイルを生成
-    LS_DirBuff = "!echo OK > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo OK > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
 
     'sftp終了
@@ -1110,7 +1118,7 @@ Public Function DelCommand(ByRef asFolder As String, ByRef asDelFileNm As String
     LH_Cmd = FreeFile()
     FileOpen(LH_Cmd, LS_NetFile, OpenMode.Binary, OpenAccess.Write)
     'デフォルトは失敗としておく
-    LS_DirBuff = "!echo NG > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo NG > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'サーバの対象ディレクトリへ移動
     LS_DirBuff = "cd " & asFolder & vbCrLf
@@ -1118,7 +1126,7 @@ Public Function DelCommand(ByRef asFolder As String, ByRef asDelFileNm As String
     LS_DirBuff = "del " & asDelFileNm & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     '削除成功確認ファイルを生成
-    LS_DirBuff = "!echo OK > " & LS_ResultFile & vbCrLf
+    LS_DirBuff = "!echo OK > """ & LS_ResultFile & """" & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
 
     'sftp終了

@@ -226,7 +226,8 @@ Module mdl_common
 		Pf_ArgChk = False
 
 		'引数をVBAガイドラインに沿ってセット
-		lvArg = Split(Replace(Trim(Command()), "  ", " "))
+		' Runs of spaces part the arguments, but not inside quotes, so a quoted folder keeps its spaces.
+		lvArg = System.Text.RegularExpressions.Regex.Split(Trim(Command()), " +(?=(?:[^""]*""[^""]*"")*[^""]*$)")
 
 		'引数が足りない場合、エラーとする
 		If UBound(lvArg) < 4 Then
@@ -589,11 +590,13 @@ INI_ABEND:
 
 		'初期化
 		On Error Resume Next
-		' Repeats until the file is gone. Resume Next ignores delete errors, so the loop keeps
-		' retrying.
-		Do While System.IO.File.Exists(asFilePath)
+		' Repeats until the file is gone, at most 21 tries a second apart. Resume Next ignores
+		' delete errors, so the loop keeps retrying.
+		Do While System.IO.File.Exists(asFilePath) And lnIndex <= 20
+			If lnIndex > 0 Then Call xFILE.ProcWait(1)
 			Kill(asFilePath)
 			System.Windows.Forms.Application.DoEvents()
+			lnIndex += 1
 		Loop
 
 		'フラグファイルは起動中、ひとつでなければならないため以前のフラグファイルは削除

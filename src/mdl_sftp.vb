@@ -477,6 +477,8 @@ CatchErr:
 
             Call Pf_LogOutput("共通受信処理", Ps_Msg)
         End If
+        If Not ioStream1 Is Nothing Then ioStream1.Close()
+        If Not ioStream2 Is Nothing Then ioStream2.Close()
 
         If ErrMsg <> "" Then
             Call Pf_LogOutput("共通受信処理", ErrMsg)
@@ -1013,6 +1015,8 @@ CatchErr:
             Ps_Msg = "異常終了<" & Err.Number & ">" & Err.Description
             Call Pf_LogOutput("共通送信処理", Ps_Msg)
         End If
+        If Not ioStream1 Is Nothing Then ioStream1.Close()
+        If Not ioStream2 Is Nothing Then ioStream2.Close()
 
         If ErrMsg <> "" Then
             Call Pf_LogOutput("共通送信処理", ErrMsg)

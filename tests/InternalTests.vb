@@ -44,6 +44,11 @@ Public Class InternalTests
         Assert.StartsWith("エラーNo.38:", Gs_ErrMsg)
     End Sub
 
+    <Fact>
+    Public Sub GetExt_NameWithoutDot_GivesNoExtension()
+        Assert.Equal("", xFILE.GetExt("C:\VAN.IN\DATA"))
+    End Sub
+
     Private Function ReadIni(ByVal sdncd As String) As Boolean
         Gs_SysPath = Path.Combine(Path.GetTempPath(), "vanini")
         Directory.CreateDirectory(Path.Combine(Gs_SysPath, "ini"))
