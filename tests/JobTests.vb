@@ -6,6 +6,15 @@ Public Class JobTests
     Public Sub Start_TooFewArguments_EndsInNo35()
         Assert.NotEqual(0, Run("受信 " & Pc, flag))
         Assert.StartsWith("NG,エラーNo.35:", flag)
+
+        ' A CONNECT.TXT that cannot be deleted, as one held open, still lets the run end.
+        Dim connect = """" & Path.Combine(ExeDir, "CONNECT.TXT") & """"
+        Process.Start("chattr", "+i " & connect).WaitForExit()
+        Try
+            Assert.NotEqual(0, Run("受信 " & Pc, flag))
+        Finally
+            Process.Start("chattr", "-i " & connect).WaitForExit()
+        End Try
     End Sub
 
     <Fact>

@@ -37,12 +37,12 @@ Friend Module Program
         Next
     End Sub
 
-    ''' <summary>Runs the program with these arguments; returns its exit code and CONNECT.TXT.</summary>
+    ''' <summary>Runs the program with these arguments; returns its exit code and CONNECT.TXT. Two minutes at most.</summary>
     Friend Function Run(ByVal args As String, ByRef flag As String) As Integer
         Dim start = New ProcessStartInfo("mono", """" & Path.Combine(ExeDir, "VANSFTPComm.exe") & """ " & args) With {.UseShellExecute = False}
         start.EnvironmentVariables("PATH") = Path.GetDirectoryName(CmdLog) & ":" & start.EnvironmentVariables("PATH")
         Dim p = Process.Start(start)
-        p.WaitForExit()
+        If Not p.WaitForExit(120000) Then p.Kill() : Throw New TimeoutException(args)
         flag = File.ReadAllText(Path.Combine(ExeDir, "CONNECT.TXT"), Encoding.GetEncoding("shift_jis"))
         Return p.ExitCode
     End Function
