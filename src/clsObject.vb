@@ -86,7 +86,7 @@ PROC_ERR:
 
 ' All errors end here, so a missing or unreadable flag file returns False.
 PROC_ERR:
-        If nFileNo <> 0 Then FileClose(nFileNo)
+        If nFileNo Then FileClose(nFileNo)
     End Function
 
 
