@@ -370,13 +370,13 @@ WaitShell_Exit:
         On Error GoTo CopyFile_ERR
         ' Errors from FileCopy jump to CopyFile_ERR and return -1. A missing source has already
         ' returned 1 before any copy.
-        Do Until liIndex >= 10
+        Do Until liIndex >= LOOPCNT
 
             'コピー
             FileCopy(asFilePath, asCopyPath)
 
             'ファイル確認(コピー先)
-            For liIndex = 0 To 1000
+            For liIndex = 0 To WAITCNT
                 ' The copy is confirmed by polling for the destination up to 1001 times. DoEvents
                 ' keeps UI messages flowing meanwhile.
                 System.Windows.Forms.Application.DoEvents()
@@ -417,13 +417,13 @@ CopyFile_ERR:
         If File.Exists(asFilePath) = False Then liRet = 1 : System.Windows.Forms.Application.DoEvents() : DelFile = liRet : Exit Function
 
         On Error GoTo DelFile_ERR
-        Do Until liIndex >= 10
+        Do Until liIndex >= LOOPCNT
 
             'ファイル削除
             Kill(asFilePath)
 
             '削除確認
-            For liIndex = 0 To 1000
+            For liIndex = 0 To WAITCNT
                 ' Deletion is confirmed by polling up to 1001 times with DoEvents between checks.
                 System.Windows.Forms.Application.DoEvents()
                 If File.Exists(asFilePath) = False Then
@@ -541,13 +541,13 @@ DelFile_ERR:
 
         '「ないか」
         On Error GoTo MkeDir_ERR
-        Do Until liIndex >= 10
+        Do Until liIndex >= LOOPCNT
 
             'ディレクトリ作成
             MkDir(asDirPath)
 
             'チェック
-            For liIndex = 0 To 1000
+            For liIndex = 0 To WAITCNT
                 System.Windows.Forms.Application.DoEvents()
                 ' An existing folder has already returned 0, and errors from MkDir return -1
                 ' through MkeDir_ERR.
@@ -621,7 +621,7 @@ MkeDir_ERR:
             If lsFile = "" Then Exit Do
         Loop
         RmDir(asDirPath)
-        For liIndex = 0 To 1000
+        For liIndex = 0 To WAITCNT
             System.Windows.Forms.Application.DoEvents()
             If Directory.Exists(asDirPath) = False Then DelDir = 0 : Exit Function
         Next
@@ -661,13 +661,13 @@ DelDir_ERR:
         If Dir(asFilePath, FileAttribute.Directory) = "" Then liRet = 1 : System.Windows.Forms.Application.DoEvents() : Rename_Renamed = liRet : Exit Function
 
         On Error GoTo Rename_Renamed_ERR
-        Do Until liIndex >= 10
+        Do Until liIndex >= LOOPCNT
 
             lsFolder = GetDir(asFilePath, 1) & asReName
             Rename(asFilePath, lsFolder)
 
             '確認
-            For liIndex = 0 To 1000
+            For liIndex = 0 To WAITCNT
                 System.Windows.Forms.Application.DoEvents()
                 ' Dir with FileAttribute.Directory matches files and folders alike, so both can be
                 ' renamed and confirmed.

@@ -832,9 +832,9 @@ Public Function RenCommand(ByRef asFolder As String, ByRef asRenameFiles As Stri
                 End If
             End If
 
-            ' The literal 5 must stay equal to MAX_RETRY. On the last pass with no confirmed
-            ' listing, control goes to ERR_RTN and keeps the No.36 message set above.
-            If LI_RetryFile < 5 Then
+            ' On the last pass with no confirmed listing, control goes to ERR_RTN and keeps the
+            ' No.36 message set above.
+            If LI_RetryFile < MAX_RETRY Then
                 'After確認用の検証処理
                 'FTP-Script作成後、Script実行
                 'ファイルリスト取得まで待ち合わせループ処理等
