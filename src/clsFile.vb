@@ -635,7 +635,7 @@ DelDir_ERR:
     End Function
 
     '=============================================================================
-    '関数名 : Rename
+    '関数名 : RenameFile
     '機　能 : ファイルリネーム
     '
     '引　数 : ARG1 - R - フルパス(旧名称)
@@ -647,7 +647,7 @@ DelDir_ERR:
     '
     '備　考 : 
     '=============================================================================
-    Public Function Rename_Renamed(ByRef asFilePath As String, ByRef asReName As String) As Short
+    Public Function RenameFile(ByRef asFilePath As String, ByRef asReName As String) As Short
 
         Dim liIndex As Short
         Dim lsFolder As String
@@ -658,9 +658,9 @@ DelDir_ERR:
         liRet = -1
 
         'ファイル存在チェック
-        If Dir(asFilePath, FileAttribute.Directory) = "" Then liRet = 1 : System.Windows.Forms.Application.DoEvents() : Rename_Renamed = liRet : Exit Function
+        If Dir(asFilePath, FileAttribute.Directory) = "" Then liRet = 1 : System.Windows.Forms.Application.DoEvents() : RenameFile = liRet : Exit Function
 
-        On Error GoTo Rename_Renamed_ERR
+        On Error GoTo RenameFile_ERR
         Do Until liIndex >= LOOPCNT
 
             lsFolder = GetDir(asFilePath, 1) & asReName
@@ -673,18 +673,18 @@ DelDir_ERR:
                 ' renamed and confirmed.
                 If Dir(lsFolder, FileAttribute.Directory) <> "" Then
                     liRet = 0 : System.Windows.Forms.Application.DoEvents()
-                    Rename_Renamed = liRet
+                    RenameFile = liRet
                     Exit Function
                 End If
             Next
 
         Loop
-Rename_Renamed_ERR:
+RenameFile_ERR:
         On Error GoTo 0
 
         '失敗
         System.Windows.Forms.Application.DoEvents()
-        Rename_Renamed = liRet
+        RenameFile = liRet
 
     End Function
 
@@ -792,9 +792,9 @@ Rename_Renamed_ERR:
 
             '既存ファイルのバックアップ
             If File.Exists(asToFilePath) Then
-                ' Rename_Renamed takes a bare new name in the same folder, hence GetFile. A result
+                ' RenameFile takes a bare new name in the same folder, hence GetFile. A result
                 ' of 1 (target gone) is not treated as failure.
-                If Me.Rename_Renamed(asToFilePath, GetFile(lsBakFile)) = -1 Then
+                If Me.RenameFile(asToFilePath, GetFile(lsBakFile)) = -1 Then
                     lsMsg = "既存ファイルのバックアップに失敗しました(" & asToFilePath & ")"
                     GoTo ReplaceFile_ERR
                 End If

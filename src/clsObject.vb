@@ -193,13 +193,13 @@ PROC_ERR:
         objComp = Nothing
 
         '旧ファイルをBackup
-        If PxFLE.Rename_Renamed(asFilePath, PxFLE.GetFile(strOldPath)) = -1 Then
+        If PxFLE.RenameFile(asFilePath, PxFLE.GetFile(strOldPath)) = -1 Then
             sMsg = "ファイルのバックアップに失敗しました"
             GoTo PROC_ERR
         End If
 
         '一時的な最適化したFileを名前変更'
-        If PxFLE.Rename_Renamed(strDestpath, PxFLE.GetFile(asFilePath)) = -1 Then
+        If PxFLE.RenameFile(strDestpath, PxFLE.GetFile(asFilePath)) = -1 Then
             sMsg = "最適化後ファイルの適用に失敗しました(" & strDestpath & ")"
             GoTo PROC_ERR
         End If

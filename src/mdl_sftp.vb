@@ -315,7 +315,7 @@ CatchErr:
 
             'PCファイル名の変更
             PcFileNm = TgtFileNm            'PCファイル名設定
-            If xFILE.Rename_Renamed(PcFilePath, PcFileNm) <> 0 Then
+            If xFILE.RenameFile(PcFilePath, PcFileNm) <> 0 Then
                 'PCファイル名の変更ができませんでした
                 If Arg_RenKbn = "1" Then                        'サーバファイル名の変更済みである
                     ErrMsg = "PCのファイル名の変更ができませんでした(" & PcFilePath & ")"
@@ -336,7 +336,7 @@ CatchErr:
             If Arg_PCFile <> "" And Arg_PCFile <> vFileList(1)(enmFile.FileName) Then
                 PcFilePath = Arg_PCDir & vFileList(1)(enmFile.FileName)
                 'ファイル変更
-                If xFILE.Rename_Renamed(PcFilePath, Arg_PCFile) <> 0 Then
+                If xFILE.RenameFile(PcFilePath, Arg_PCFile) <> 0 Then
                     ErrMsg = "受信したファイルを指定ファイル名へ変更できませんでした。" _
                                 & "(" & vFileList(1)(enmFile.FileName) & " --> " & Arg_PCFile
                     Gs_ErrMsg = "エラーNo.22:PCファイル名の変更ができませんでした。ファイル名：" & vFileList(1)(enmFile.FileName)
