@@ -59,7 +59,7 @@ Private Function NetCommand(ByRef asCmdFile As String, Optional ByRef obUseList 
     'sftp起動
     ' Paths are quoted, as they may hold spaces. "call" comes first so that cmd /c does not
     ' strip the quotes around the program's path.
-    LS_Cmd = "cmd /c call """ & Gs_SysPath & "\PSFTP.exe"""
+    LS_Cmd = "cmd /c call """ & Gs_SysPath & "\" & FILE_SFTP & """"
     If Gs_INI_PortNo <> "" Then
         LS_Cmd = LS_Cmd & " -P " & Gs_INI_PortNo
     End If
@@ -84,7 +84,7 @@ Private Function NetCommand(ByRef asCmdFile As String, Optional ByRef obUseList 
 
     If obUseList Then
         '標準出力をファイルに出力
-        LS_FileSize = Ps_WorkDir & "FileSize.txt"
+        LS_FileSize = Ps_WorkDir & FILE_LIST
         ' Only listing calls capture standard output. The dir output lands in FileSize.txt, which
         ' CreateFileList and RenCommand then parse.
         LS_Cmd = LS_Cmd & " > """ & LS_FileSize & """"
@@ -161,7 +161,7 @@ Public Function PutCommand(ByRef asFolder As String, ByRef avSendFIles As Object
     System.Windows.Forms.Application.DoEvents()
 
     '処理済みファイルを削除
-    LS_ResultFile = Ps_WorkDir & "PSFTPRET.txt"
+    LS_ResultFile = Ps_WorkDir & FILE_RET
     ' A stale PSFTPRET.txt from an earlier run would be read as this run's status, so it must be
     ' gone first. If deletion fails, the call aborts with No.25.
     If (System.IO.File.Exists(LS_ResultFile)) Then
@@ -195,7 +195,7 @@ Public Function PutCommand(ByRef asFolder As String, ByRef avSendFIles As Object
         If abTmpFlg Then
             ' With abTmpFlg set, the remote name becomes xFILE.GetFileName(remote) & ".tmp". This
             ' is the name RenCommand with aiRenFlg = 1 later renames to xFILE.GetFile(remote).
-            Frn = xFILE.GetFileName(files(1)) & ".tmp"
+            Frn = xFILE.GetFileName(files(1)) & EXT_TMP
         Else
             Frn = files(1)
         End If
@@ -325,7 +325,7 @@ Public Function GetCommand(ByRef asFolder As String, ByRef avRecvFiles As Object
     System.Windows.Forms.Application.DoEvents()
 
     '処理済みファイルを削除
-    LS_ResultFile = Ps_WorkDir & "PSFTPRET.txt"
+    LS_ResultFile = Ps_WorkDir & FILE_RET
     If (System.IO.File.Exists(LS_ResultFile)) Then
         LB_Ret = xFILE.DelFile_Retry(LS_ResultFile)
         If Not LB_Ret Then
@@ -352,7 +352,7 @@ Public Function GetCommand(ByRef asFolder As String, ByRef avRecvFiles As Object
         ' avRecvFiles elements are field arrays indexed by enmFile, as CreateFileList builds them,
         ' starting at index 1.
         LS_SendFile = avRecvFiles(i)(enmFile.FileName) 'kn287
-        LS_DirBuff = xFILE.GetFileName(avRecvFiles(i)(enmFile.FileName)) & ".tmp"   'kn287
+        LS_DirBuff = xFILE.GetFileName(avRecvFiles(i)(enmFile.FileName)) & EXT_TMP   'kn287
         ' Each file downloads to Arg_PCDir plus its name plus ".tmp". Arg_PCDir is concatenated
         ' directly, so it must end with a path separator.
         LS_DirBuff = "get " & LS_SendFile & " """ & Arg_PCDir & LS_DirBuff & """" & vbCrLf   'kn287
@@ -466,7 +466,7 @@ Public Function DirCommand(ByRef asFolder As String, ByRef asFindFIles As String
     System.Windows.Forms.Application.DoEvents()
 
     '処理済みファイルを削除
-    LS_FileSize = Ps_WorkDir & "FileSize.txt"
+    LS_FileSize = Ps_WorkDir & FILE_LIST
     ' FileSize.txt is deleted first so that a listing from an earlier call cannot be parsed as
     ' this one.
     If (System.IO.File.Exists(LS_FileSize)) Then
@@ -478,7 +478,7 @@ Public Function DirCommand(ByRef asFolder As String, ByRef asFindFIles As String
         End If
     End If
 
-    LS_ResultFile = Ps_WorkDir & "PSFTPRET.txt"
+    LS_ResultFile = Ps_WorkDir & FILE_RET
     If (System.IO.File.Exists(LS_ResultFile)) Then
         LB_Ret = xFILE.DelFile_Retry(LS_ResultFile)
         If Not LB_Ret Then
@@ -636,7 +636,7 @@ Public Function RenCommand(ByRef asFolder As String, ByRef asRenameFiles As Stri
     System.Windows.Forms.Application.DoEvents()
 
     '処理済みファイルを削除
-    LS_FileSize = Ps_WorkDir & "FileSize.txt"
+    LS_FileSize = Ps_WorkDir & FILE_LIST
     If (System.IO.File.Exists(LS_FileSize)) Then
         LB_Ret = xFILE.DelFile_Retry(LS_FileSize)
         If Not LB_Ret Then
@@ -647,7 +647,7 @@ Public Function RenCommand(ByRef asFolder As String, ByRef asRenameFiles As Stri
     End If
 
     '２）ファイル一覧表示情報ファイルを生成
-    LS_ResultFile = Ps_WorkDir & "PSFTPRET.txt"
+    LS_ResultFile = Ps_WorkDir & FILE_RET
     If (System.IO.File.Exists(LS_ResultFile)) Then
         LB_Ret = xFILE.DelFile_Retry(LS_ResultFile)
         If Not LB_Ret Then
@@ -675,13 +675,13 @@ Public Function RenCommand(ByRef asFolder As String, ByRef asRenameFiles As Stri
         'kn364 MCMファイルのリネーム
         LS_SearchFile = xFILE.GetFile(asRenameFiles)
         'kn364 ?-SVファイルのリネーム
-        LS_RenameFile = xFILE.GetFile(asRenameFiles) & "-SV"
+        LS_RenameFile = xFILE.GetFile(asRenameFiles) & EXT_SV
         ' aiRenFlg = 0 renames X to X-SV. aiRenFlg = 1 renames the uploaded .tmp file to its final
         ' name. Only these two values are handled.
         LS_DirBuff = "ren " & LS_SearchFile & " " & LS_RenameFile & vbCrLf
     ElseIf aiRenFlg = 1 Then
         'kn364 ?.tmpのリネーム
-        LS_SearchFile = xFILE.GetFileName(asRenameFiles) & ".tmp"   '2.2.4
+        LS_SearchFile = xFILE.GetFileName(asRenameFiles) & EXT_TMP   '2.2.4
         LS_RenameFile = xFILE.GetFile(asRenameFiles)
         LS_DirBuff = "ren " & LS_SearchFile & " " & LS_RenameFile & vbCrLf
     End If
@@ -744,7 +744,7 @@ Public Function RenCommand(ByRef asFolder As String, ByRef asRenameFiles As Stri
 
                 '２）
                 Pf_LogOutput("RenCommand", "ファイルリスト存在チェック")
-                LS_DirBuff = Ps_WorkDir & "FileSize.txt"
+                LS_DirBuff = Ps_WorkDir & FILE_LIST
                 If Not System.IO.File.Exists(LS_DirBuff) Then
                     Pf_LogOutput("RenCommand", "ファイルリスト存在確認⇒ＮＧ")
                     If aiRenFlg = 0 Then
@@ -785,7 +785,7 @@ Public Function RenCommand(ByRef asFolder As String, ByRef asRenameFiles As Stri
                             If LB_ConfirmStartOK = False Then
                                 ' Lines before the marker, such as the client's session messages
                                 ' and the ren output, are ignored.
-                                If InStr(LS_DirBuff, "Listing directory") <> 0 Then
+                                If InStr(LS_DirBuff, DIRCMD_OK) <> 0 Then
                                     LB_ConfirmStartOK = True
                                 End If
                             End If
@@ -947,7 +947,7 @@ Public Function RenCommand_DirRetry(ByRef asFolder As String, ByRef asDirFile As
 
     '１）
     '処理済みファイルを削除
-    LS_FileSize = Ps_WorkDir & "FileSize.txt"
+    LS_FileSize = Ps_WorkDir & FILE_LIST
     If (System.IO.File.Exists(LS_FileSize)) Then
         LB_Ret = xFILE.DelFile_Retry(LS_FileSize)
         If Not LB_Ret Then
@@ -958,7 +958,7 @@ Public Function RenCommand_DirRetry(ByRef asFolder As String, ByRef asDirFile As
     End If
 
     '２）ファイル一覧表示情報ファイルを生成
-    LS_ResultFile = Ps_WorkDir & "PSFTPRET.txt"
+    LS_ResultFile = Ps_WorkDir & FILE_RET
     If (System.IO.File.Exists(LS_ResultFile)) Then
         LB_Ret = xFILE.DelFile_Retry(LS_ResultFile)
         If Not LB_Ret Then
@@ -1090,7 +1090,7 @@ Public Function DelCommand(ByRef asFolder As String, ByRef asDelFileNm As String
     System.Windows.Forms.Application.DoEvents()
 
     '処理済みファイルを削除
-    LS_FileSize = Ps_WorkDir & "FileSize.txt"
+    LS_FileSize = Ps_WorkDir & FILE_LIST
     ' This deletes any listing left by DirCommand. Read it with CreateFileList before calling
     ' DelCommand.
     If (System.IO.File.Exists(LS_FileSize)) Then
@@ -1102,7 +1102,7 @@ Public Function DelCommand(ByRef asFolder As String, ByRef asDelFileNm As String
         End If
     End If
 
-    LS_ResultFile = Ps_WorkDir & "PSFTPRET.txt"
+    LS_ResultFile = Ps_WorkDir & FILE_RET
     If (System.IO.File.Exists(LS_ResultFile)) Then
         LB_Ret = xFILE.DelFile_Retry(LS_ResultFile)
         If Not LB_Ret Then
@@ -1239,7 +1239,7 @@ Public Function CreateFileList(ByRef rvFileList As Object, ByVal rSearchFile As 
     On Error GoTo ERR_RTN
 
     'サーバより取得されたファイルリストをファイルをオープン
-    LS_FileSize = Ps_WorkDir & "FileSize.txt"
+    LS_FileSize = Ps_WorkDir & FILE_LIST
     ' CreateFileList needs FileSize.txt from the DirCommand just before it. RenCommand, DelCommand
     ' and the next DirCommand all delete that file when they start.
     If Not (System.IO.File.Exists(LS_FileSize)) Then
@@ -1263,7 +1263,7 @@ Public Function CreateFileList(ByRef rvFileList As Object, ByVal rSearchFile As 
             LS_Buff = LineInput(LH_Cmd)
             If LB_DirInfoStart = False Then
                 'kn364 "Dir Result start判定"ワード不一致(kn364 Data Species Ndef)
-                If InStr(LS_Buff, "Listing directory") <> 0 Then
+                If InStr(LS_Buff, DIRCMD_OK) <> 0 Then
                     LB_DirInfoStart = True
                 End If
             End If
@@ -1309,7 +1309,7 @@ Public Function CreateFileList(ByRef rvFileList As Object, ByVal rSearchFile As 
                     If rSearchFile = "*.*" Or rSearchFile = "*" Then
                         '2.2.6 ファイル名を変更して取得するケースの対応
                         If Arg_ProcID <> "削除" Then
-                            If InStr(LV_FileSize(enmFile.FileName), "-SV") <> 0 Or Right(LV_FileSize(enmFile.FileName), 4) = ".tmp" Then
+                            If InStr(LV_FileSize(enmFile.FileName), EXT_SV) <> 0 Or Right(LV_FileSize(enmFile.FileName), 4) = EXT_TMP Then
                                 GoTo CONTINUE_NEXT
                             End If
                         End If

@@ -22,7 +22,7 @@ Module mdl_sftp
 
         On Error GoTo CatchErr             '例外トラップを設定
 
-        Call Pf_LogOutput("SFTP汎用通信", "処理ID<" & Arg_ProcID & "> 処理開始")
+        Call Pf_LogOutput(PRGNAME, "処理ID<" & Arg_ProcID & "> 処理開始")
 
         'パスワードの作成
         Gs_Password = Gf_CreatePwd(Gs_UserID, Gs_INI_SubCD)
@@ -35,14 +35,14 @@ Module mdl_sftp
             Case "削除"     '削除処理
                 Ret = Pf_DelProc()
             Case Else
-                Call Pf_LogOutput("SFTP汎用通信", "規定外の処理ID<" & Arg_ProcID & ">")
+                Call Pf_LogOutput(PRGNAME, "規定外の処理ID<" & Arg_ProcID & ">")
                 Gs_ErrMsg = "エラーNo.03:引数の処理ID[" & Arg_ProcID & "]が規定外です。"
                 Ret = False
         End Select
 
         ' Ret is False when the processing ID is not one of the three known values, and Gs_ErrMsg
         ' already holds No.03.
-        Call Pf_LogOutput("SFTP汎用通信", "処理ID<" & Arg_ProcID & "> 処理結果<" & Ret & ">")
+        Call Pf_LogOutput(PRGNAME, "処理ID<" & Arg_ProcID & "> 処理結果<" & Ret & ">")
 
         '戻り値の設定
         Gf_SFTPNetconnect = Ret
@@ -52,7 +52,7 @@ Module mdl_sftp
 
 CatchErr:
         'キャッチした例外の処理
-        Call Pf_LogOutput("SFTP汎用通信", "処理ID<" & Arg_ProcID & "> 処理結果<False>")
+        Call Pf_LogOutput(PRGNAME, "処理ID<" & Arg_ProcID & "> 処理結果<False>")
         ErrMsg = ""
         ' Err.Number is 0 when CatchErr is reached without a runtime error, so ErrMsg stays empty
         ' in that case.
@@ -63,7 +63,7 @@ CatchErr:
         If Gs_ErrMsg = "" Then
             Gs_ErrMsg = "エラーNo.21:センタとの通信処理にてエラーが発生しました。" & ErrMsg
         End If
-        Call Pf_LogOutput("SFTP汎用通信", ErrMsg)
+        Call Pf_LogOutput(PRGNAME, ErrMsg)
         '戻り値の設定
         Gf_SFTPNetconnect = Rtn
 
@@ -81,7 +81,7 @@ CatchErr:
         Dim CdNm As String
         Dim ErrMsg As String
         Rtn = ""
-        CdNm = "/"
+        CdNm = SVDIR_HOME
 
         ' All three processing IDs build the same path. Any other ID returns "", which every
         ' caller treats as failure.
@@ -285,7 +285,7 @@ CatchErr:
             ' The code expects GetCommand to have written each file into Arg_PCDir under the name
             ' from xFILE.GetFileName plus ".tmp". Existence and size are checked before the
             ' rename, so a short download never gets the final name.
-            PcFilePath = Arg_PCDir & xFILE.GetFileName(vFileList(UBoundIdx)(enmFile.FileName)) & ".tmp"  '作業ファイルパス設定
+            PcFilePath = Arg_PCDir & xFILE.GetFileName(vFileList(UBoundIdx)(enmFile.FileName)) & EXT_TMP  '作業ファイルパス設定
             If System.IO.File.Exists(PcFilePath) = False Then    '作業ファイルが存在するか？
                 ErrMsg = "ファイル受信に失敗しました(" & TgtFileNm & ")"
                 Gs_ErrMsg = "エラーNo.17:センタからファイルが受信できませんでした。ファイル名：" & TgtFileNm
@@ -310,7 +310,7 @@ CatchErr:
                     GoTo CatchErr    'キャッチ処理へ
                 End If
                 '       ログ出力
-                Call Pf_LogOutput("共通受信処理", "サーバファイル名の変更:" & TgtFileNm & " --> " & TgtFileNm & "-SV")
+                Call Pf_LogOutput("共通受信処理", "サーバファイル名の変更:" & TgtFileNm & " --> " & TgtFileNm & EXT_SV)
             End If
 
             'PCファイル名の変更
@@ -547,7 +547,7 @@ CatchErr:
 
         For Each FilePath In FileNames
             ' Files whose names contain "-SV" are never sent.
-            If InStr(xFILE.GetFile(FilePath), "-SV") <> 0 Then
+            If InStr(xFILE.GetFile(FilePath), EXT_SV) <> 0 Then
                 'SV名/PC名一致チェックにて移動した受信ファイルを含む場合
                 '送信ファイルから除く
             Else
@@ -573,7 +573,7 @@ CatchErr:
                     End If
 
                     'ファイル名生成
-                    FileName = xFILE.GetFileName(TgtFileNm) & "*.tmp"
+                    FileName = xFILE.GetFileName(TgtFileNm) & "*" & EXT_TMP
 
                     'ファイルサイズの取得
                     FileSize = FileLen(RecvFile)
@@ -591,7 +591,7 @@ CatchErr:
 
                 Else    '改行付加なしのファイルの場合
                     'ファイル名生成
-                    FileName = xFILE.GetFileName(TgtFileNm) & "*.tmp"
+                    FileName = xFILE.GetFileName(TgtFileNm) & "*" & EXT_TMP
 
                     'ファイルサイズの取得
                     FileSize = FileLen(FilePath)
@@ -705,7 +705,7 @@ CatchErr:
 
             TgtFileNm = Files(1)
             If abTmpFlg = True Then
-                SvFileNm = xFILE.GetFileName(TgtFileNm) & ".tmp"    'サーバファイル名
+                SvFileNm = xFILE.GetFileName(TgtFileNm) & EXT_TMP    'サーバファイル名
             Else
                 SvFileNm = TgtFileNm
             End If
