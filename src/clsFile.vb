@@ -106,7 +106,7 @@ Friend Class clsFile
             'コマンド実行
             liShell = Shell(asCommand, aiWindowStyle, False, -1)
             'リターンコードチェック
-            liShellParent = (OpenProcess(SYNCHRONIZE, 0, liShell))
+            liShellParent = OpenProcess(SYNCHRONIZE, 0, liShell)
             ' Waits at most Gi_INI_TimeOut milliseconds. 0 means the process ended, WAIT_TIMEOUT
             ' means the limit passed, and any other value leaves return code 2.
             liRet = WaitForSingleObject(liShellParent, mdl_common.Gi_INI_TimeOut)
@@ -132,7 +132,7 @@ Friend Class clsFile
                         ' PSFTP.EXE instances started by other programs keep running. The started
                         ' process itself is not killed here.
                         If liShell = objMObj.Item("ParentProcessId") Then
-                            objP = Process.GetProcessById((objMObj.Item("ProcessID")))
+                            objP = Process.GetProcessById(objMObj.Item("ProcessID"))
                             objP.Kill()
                             objP.Dispose()
                             ' Only the first matching child is ended.

@@ -136,7 +136,7 @@ PROC_ERR:
         FileOpen(nFileNo, asFilePath, OpenMode.Binary, OpenAccess.Write)
         FilePut(nFileNo, asLineData)
         FileClose(nFileNo)
-        nFileNo = Nothing
+        nFileNo = 0
 
         Write1Line = True
         Exit Function

@@ -29,11 +29,9 @@ Friend Class clsSftp
     Private Ps_WorkDir As String
 
 Public Sub SetWorkDir(ByRef asWorkDir As String)
-    Dim LS_WORK As String
-    LS_WORK = asWorkDir
     ' Guarantees a trailing backslash, so "C:\work" becomes "C:\work\". Until this is called,
     ' Ps_WorkDir is empty and every work file name is relative to the current directory.
-    Ps_WorkDir = LS_WORK & IIf(VB.Right(LS_WORK, 1) = "\", "", "\")
+    Ps_WorkDir = asWorkDir & IIf(VB.Right(asWorkDir, 1) = "\", "", "\")
 End Sub
 
 Public Function GetWorkDir() As String
@@ -139,7 +137,7 @@ ERR_RTN:    '     異常終了処理
 
 End Function
 
-Public Function PutCommand(ByRef asFolder As String, ByRef avSendFIles As Object, ByRef abTmpFlg As Boolean) As Boolean
+Public Function PutCommand(ByRef asFolder As String, ByRef avSendFiles As Object, ByRef abTmpFlg As Boolean) As Boolean
     Dim i As Integer
     Dim LI_Retry As Long
     Dim LS_ShellErr As String
@@ -187,8 +185,8 @@ Public Function PutCommand(ByRef asFolder As String, ByRef avSendFIles As Object
     LS_DirBuff = "cd " & asFolder & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'ファイルアップロード
-    For i = 1 To UBound(avSendFIles)
-        files = Split(CStr(avSendFIles(i)), ",")
+    For i = 1 To UBound(avSendFiles)
+        files = Split(CStr(avSendFiles(i)), ",")
         LS_SendFile = files(0)      'kn287
 
         'kn364 From 2.2.5 BD9F 一時ファイル対応
@@ -448,7 +446,7 @@ ERR_RTN:    '     異常終了処理
 
 End Function
 
-Public Function DirCommand(ByRef asFolder As String, ByRef asFindFIles As String) As Boolean
+Public Function DirCommand(ByRef asFolder As String, ByRef asFindFiles As String) As Boolean
     Dim LI_Retry As Long
     Dim LS_ShellErr As String
     Dim LS_Msg As String
@@ -501,7 +499,7 @@ Public Function DirCommand(ByRef asFolder As String, ByRef asFindFIles As String
     FilePut(LH_Cmd, LS_DirBuff)
     'ファイル名を指定する場合は、ファイル名とワイルドカードで指定
     '※ワイルドカード"*"を指定しないどんな挙動をするのか不明
-    LS_DirBuff = "dir " & asFindFIles & vbCrLf
+    LS_DirBuff = "dir " & asFindFiles & vbCrLf
     FilePut(LH_Cmd, LS_DirBuff)
     'ダウンロード成功確認ファイルを生成
     LS_DirBuff = "!echo OK > """ & LS_ResultFile & """" & vbCrLf

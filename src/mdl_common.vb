@@ -447,7 +447,7 @@ ARG_ERROR:
 		' The INI value is in minutes and the result is in milliseconds, e.g. 10 gives 600000 and
 		' 1.5 gives 90000. Text that is not a number makes Double.Parse throw, which goes to
 		' INI_ABEND, as does a value too large for Integer.
-		Gi_INI_TimeOut = Val(Double.Parse(lsBuf) * 60000)
+		Gi_INI_TimeOut = Double.Parse(lsBuf) * 60000
 
 		' ユーザーID 
 		Gs_INI_USERID = xFILE.ReadIni(lsIniFile, "SDNCD", "USERID", "")
